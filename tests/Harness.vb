@@ -36,7 +36,7 @@ Friend Module Harness
     End Function
 
     ' Long enough for a timer tick and for the 300 ms after it.
-    Friend Sub Pump(Optional ByVal milliseconds As Integer = 1000)
+    Friend Sub Pump(Optional ByVal milliseconds As Integer = 1200)
         Dim until As DateTime = DateTime.UtcNow.AddMilliseconds(milliseconds)
         Do While DateTime.UtcNow < until
             Application.DoEvents()

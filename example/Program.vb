@@ -6,7 +6,7 @@ Imports AlgorithmicOrders
 Imports CQG
 Imports CQGAlgorithmicOrderBuilder
 
-Module Program
+Public Module Program
     Private ReadOnly Invariant As CultureInfo = CultureInfo.InvariantCulture
 
     Sub Main()
@@ -65,7 +65,7 @@ Module Program
     End Sub
 
     ' The algorithm's timer ticks only while the message loop is pumped.
-    Private Sub PumpMessages(ByVal milliseconds As Integer)
+    Public Sub PumpMessages(ByVal milliseconds As Integer)
         Dim until As DateTime = DateTime.UtcNow.AddMilliseconds(milliseconds)
         Do While DateTime.UtcNow < until
             Application.DoEvents()

@@ -1,8 +1,7 @@
-Imports System.Windows.Forms
 Imports AlgorithmicOrders
 Imports CQG
 
-' Joins an algorithm to the trading API as the host does, and pumps the message loop for its timer.
+' Joins an algorithm to the trading API as the host does; the example's message loop runs its timer.
 Friend Module Harness
     Friend Const Symbol As String = "ES"
 
@@ -37,11 +36,7 @@ Friend Module Harness
 
     ' Long enough for a timer tick and for the 300 ms after it.
     Friend Sub Pump(Optional ByVal milliseconds As Integer = 1200)
-        Dim until As DateTime = DateTime.UtcNow.AddMilliseconds(milliseconds)
-        Do While DateTime.UtcNow < until
-            Application.DoEvents()
-            Threading.Thread.Sleep(10)
-        Loop
+        Example.Program.PumpMessages(milliseconds)
     End Sub
 
     ' The legs of a tier, by kind: "P" target, "L" stop-loss.

@@ -65,14 +65,14 @@ Partial Public Class SB_AlgorithmicOrder : Inherits CQGAlgorithmicOrder
     End Sub
 
     Public Overrides Sub AlgorithmicOrderPropertiesDefined()
-        With Me.Properties(0)
+        With Me.Properties(eCustomOrderProperties.copLiquidateOnCancel)
             Me.LiquidateOnCancel = CBool(.Value)
         End With
 
         m_AOTiers = New BracketLegs
         With m_AOTiers
             'Scaling
-            Dim val As Object = Me.Properties(1).Value
+            Dim val As Object = Me.Properties(eCustomOrderProperties.copScalingOffset).Value
             ' Scaling is off when the value is blank or equals NO_SCALING_OFFSET, compared in
             ' upper case.
             .ScalingMode = (Not String.IsNullOrWhiteSpace(CStr(val))) AndAlso (CStr(val).ToUpper <> NO_SCALING_OFFSET)
@@ -81,13 +81,13 @@ Partial Public Class SB_AlgorithmicOrder : Inherits CQGAlgorithmicOrder
             End If
 
             'Stop Loss
-            .StopLossLeg.OrderType = ToEnum(Of StopLossLeg.eStopLossOrderTypes)(Me.CustomProperties.AlgoOrderProperty(2).Unit, "slot")
-            val = Me.Properties(2).Value
+            .StopLossLeg.OrderType = ToEnum(Of StopLossLeg.eStopLossOrderTypes)(Me.CustomProperties.AlgoOrderProperty(eCustomOrderProperties.copStopLoss).Unit, "slot")
+            val = Me.Properties(eCustomOrderProperties.copStopLoss).Value
             .StopLossLeg.Price = New AlgorithmicOrderPrice(val.ToString, True)
 
 
             ' collecting Target legs:
-            Dim lNum As Byte = (Me.CustomProperties.AlgoOrderProperty.Length - 3) / 2  'number of tiers - (Scaling,SL ,SLType)/2
+            Dim lNum As Byte = (Me.CustomProperties.AlgoOrderProperty.Length - eCustomOrderProperties.copTargetOrder1) / 2  'number of tiers: two properties each, after the first three
             Dim lOrderSize As UInteger
             Dim lTotalPercent As UInteger
             Dim Leg As TargetLeg

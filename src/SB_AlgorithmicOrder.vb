@@ -72,18 +72,18 @@ Partial Public Class SB_AlgorithmicOrder : Inherits CQGAlgorithmicOrder
         m_AOTiers = New BracketLegs
         With m_AOTiers
             'Scaling
-            Dim val As Object = Me.Properties(eCustomOrderProperties.copScalingOffset).Value
+            Dim val As String = Me.Properties(eCustomOrderProperties.copScalingOffset).Value
             ' Scaling is off when the value is blank or equals NO_SCALING_OFFSET, compared in
             ' upper case.
-            .ScalingMode = (Not String.IsNullOrWhiteSpace(CStr(val))) AndAlso (CStr(val).ToUpper <> NO_SCALING_OFFSET)
+            .ScalingMode = (Not String.IsNullOrWhiteSpace(val)) AndAlso (val.ToUpper <> NO_SCALING_OFFSET)
             If .ScalingMode Then
-                .ScalingOffset = New AlgorithmicOrderPrice(val.ToString, True)
+                .ScalingOffset = New AlgorithmicOrderPrice(val, True)
             End If
 
             'Stop Loss
             .StopLossLeg.OrderType = ToEnum(Of StopLossLeg.eStopLossOrderTypes)(Me.CustomProperties.AlgoOrderProperty(eCustomOrderProperties.copStopLoss).Unit, "slot")
             val = Me.Properties(eCustomOrderProperties.copStopLoss).Value
-            .StopLossLeg.Price = New AlgorithmicOrderPrice(val.ToString, True)
+            .StopLossLeg.Price = New AlgorithmicOrderPrice(val, True)
 
 
             ' collecting Target legs:
@@ -102,7 +102,7 @@ Partial Public Class SB_AlgorithmicOrder : Inherits CQGAlgorithmicOrder
                 End With
                 With Me.Properties(ToEnum(Of eCustomOrderProperties)(COP_TARGET_ORDER & LegNum, Nothing))
                     val = .Value
-                    Leg.Price = New AlgorithmicOrderPrice(val.ToString, True)
+                    Leg.Price = New AlgorithmicOrderPrice(val, True)
                 End With
 
                 With Me.Properties(ToEnum(Of eCustomOrderProperties)(COP_TIER_QUANTITY & LegNum, Nothing))

@@ -87,7 +87,7 @@ Partial Public Class SB_AlgorithmicOrder : Inherits CQGAlgorithmicOrder
 
 
             ' collecting Target legs:
-            Dim lNum As Byte = (Me.CustomProperties.AlgoOrderProperty.Length - eCustomOrderProperties.copTargetOrder1) / 2  'number of tiers: two properties each, after the first three
+            Dim lTierCount As Byte = (Me.CustomProperties.AlgoOrderProperty.Length - eCustomOrderProperties.copTargetOrder1) / 2  'number of tiers: two properties each, after the first three
             Dim lOrderSize As UInteger
             Dim lTotalPercent As UInteger
             Dim Leg As TargetLeg
@@ -95,7 +95,7 @@ Partial Public Class SB_AlgorithmicOrder : Inherits CQGAlgorithmicOrder
             Dim lRemainder As Double
             Dim IsContractsCountRelative As New List(Of Boolean)
 
-            For LegNum As Byte = 1 To lNum
+            For LegNum As Byte = 1 To lTierCount
                 Leg = New TargetLeg
                 With Me.CustomProperties.AlgoOrderProperty(ToEnum(Of eCustomOrderProperties)(COP_TARGET_ORDER & LegNum, Nothing))
                     Leg.OrderType = ToEnum(Of TargetLeg.eTargetOrderTypes)(.Unit, "tot")
@@ -321,15 +321,15 @@ Partial Public Class SB_AlgorithmicOrder : Inherits CQGAlgorithmicOrder
     ''' </summary>
     Private Function GetOppositeOrder(ByVal cqg_order As CQG.CQGOrder) As CQG.CQGOrder
         Try
-            Dim txt As String = TypedIIf(Of String)(LEG_NAME_PROFIT = CStr(cqg_order(LEG_NAME_TAG)), LEG_NAME_LOSS, LEG_NAME_PROFIT)
+            Dim oppositeLegName As String = TypedIIf(Of String)(LEG_NAME_PROFIT = CStr(cqg_order(LEG_NAME_TAG)), LEG_NAME_LOSS, LEG_NAME_PROFIT)
 
-            Dim cOtherChunks As CQG.CQGOrders =
+            Dim cOppositeOrders As CQG.CQGOrders =
                 Me.CEL.Orders.
                     SelectByTag(MAIN_ORDER_GUID_TAG, cqg_order(MAIN_ORDER_GUID_TAG)).
                     SelectByTag(TIER_NO, cqg_order(TIER_NO)).
-                    SelectByTag(LEG_NAME_TAG, txt).
+                    SelectByTag(LEG_NAME_TAG, oppositeLegName).
                     SelectByTag(CHUNK_NUM_TAG, cqg_order(CHUNK_NUM_TAG))
-            For Each oOrder As CQG.CQGOrder In cOtherChunks
+            For Each oOrder As CQG.CQGOrder In cOppositeOrders
                 Return oOrder
             Next
         Catch
@@ -338,7 +338,7 @@ Partial Public Class SB_AlgorithmicOrder : Inherits CQGAlgorithmicOrder
     End Function
 #End Region
 
-    Private Sub m_Timer_Elapsed(ByVal sender As Object, ByVal e As EventArgs) Handles m_Timer.Tick
+    Private Sub m_Timer_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles m_Timer.Tick
         Try
             'first - canceling orders which should be cancelled
             Dim order As CQG.CQGOrder = Nothing
@@ -454,7 +454,7 @@ Partial Public Class SB_AlgorithmicOrder : Inherits CQGAlgorithmicOrder
                 Dim orderType As CQG.eOrderType
                 Dim orderPrice As Double = Double.NaN
                 Dim orderStopPrice As Double = Double.NaN
-                Dim isProfitOrder As Char
+                Dim legLetter As Char
                 Dim cqgOrder As CQG.CQGOrder
 
                 If isTargetLeg Then
@@ -465,7 +465,7 @@ Partial Public Class SB_AlgorithmicOrder : Inherits CQGAlgorithmicOrder
                     ' profit. For example, a buy filled at 100 with an offset of 5 gives a
                     ' sell limit at 105.
                     orderPrice = lastFillPrice + CInt(IIf(mainOrderSide = CQG.eOrderSide.osdBuy, 1, -1)) * .Price.GetCorrectPrice(AOInstrument, CQG.eOrderSide.osdUndefined)
-                    isProfitOrder = "P"c
+                    legLetter = "P"c
                     m_ChunkNum += 1
                 Else
                     'stop-loss order 
@@ -476,14 +476,14 @@ Partial Public Class SB_AlgorithmicOrder : Inherits CQGAlgorithmicOrder
                     ' The stop lies on the losing side of the fill. For example, a buy at 100
                     ' with a stop-loss of 3 gives a stop at 97.
                     orderStopPrice = lastFillPrice + CInt(IIf(mainOrderSide = CQG.eOrderSide.osdBuy, -1, 1)) * m_AOTiers.StopLossLeg.Price.GetCorrectPrice(AOInstrument, CQG.eOrderSide.osdUndefined)
-                    isProfitOrder = "L"c
+                    legLetter = "L"c
                 End If
 
                 ' The chunk number links a target and its stop-loss within the same tier.
                 customTags.Add(CHUNK_NUM_TAG, m_ChunkNum)
 
                 cqgOrder = Nothing
-                Me.CreateAndPlaceOrder(orderType, Me.Parameters.InstrumentName, quantity, GetOppositeOrderSide(mainOrderSide), orderPrice, orderStopPrice, Me.UENamePrefix & isProfitOrder & tierNo & Me.ID & m_ChunkNum.ToString(GetAlgorithmicOrderNumberFormat()), cqgOrder, customTags, CQG.eOrderDuration.odUndefined)
+                Me.CreateAndPlaceOrder(orderType, Me.Parameters.InstrumentName, quantity, GetOppositeOrderSide(mainOrderSide), orderPrice, orderStopPrice, Me.UENamePrefix & legLetter & tierNo & Me.ID & m_ChunkNum.ToString(GetAlgorithmicOrderNumberFormat()), cqgOrder, customTags, CQG.eOrderDuration.odUndefined)
                 If (cqgOrder IsNot Nothing) Then
                     m_LastModifiedTimestamps.Add(cqgOrder.GUID, DateTime.UtcNow)
                 End If
